@@ -2,6 +2,7 @@ Public Class LauncherTests
     Implements IClassFixture(Of Site)
 
     Const Launcher = "ManualLaunchSQL.aspx?HostID={0}&HostName=sql01&RemoteConnectionPortNumber=1433"
+    Shared ReadOnly Hosts As New Random
 
     Shared Function SignedIn(UserID As String, HostID As Integer) As Browser
         Dim Browser As New Browser
@@ -21,7 +22,7 @@ Public Class LauncherTests
 
     ' Launches as test.user to a host of its own; checks the link of openConnection and the one audit row.
     Shared Sub Launch(Arguments As String, Credentials As String, ParamArray Fields() As String)
-        Dim HostID = New Random().Next()
+        Dim HostID = Hosts.Next()
         Dim Page = SignedIn("test.user", HostID).PostBack("LaunchButton", Fields)
         Dim Link = Regex.Match(Page, "openConnection\('psrsl://([^']*)'").Groups(1).Value.Split(":"c)
         Assert.Equal("SQL~sql01~1433~~" & Arguments, Decode(Link(0), "TestKey"))
