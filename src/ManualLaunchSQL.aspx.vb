@@ -49,7 +49,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 
 	Protected Sub LaunchButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LaunchButton.Click
 
-		Dim PasswordID As String = Me.PasswordID.Text.ToString
+		Dim PasswordID As String = Me.PasswordID.Text
 		Dim Top As String
 		Dim DomainName As String
 		Dim ParameterDetails As String = ""
@@ -89,7 +89,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 			' need to get password from DB before doing anything
 			Password = ""
 			ADDomainNetBiosName = ""
-			PasswordListID = Me.PasswordListID.Text.ToString
+			PasswordListID = Me.PasswordListID.Text
 			Dim Sql As New DataTable
 			Dim arrParams(1) As String
 			arrParams(0) = PasswordListID
@@ -133,7 +133,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 		AuditDescription = AuditDescription & PasswordPlainText
 		Passwordstate.Audit.AddHostAuditing("Remote Session Connection", AuditDescription, 0, 0, HostID)
 
-		ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", Script.ToString, True)
+		ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", Script, True)
 
 	End Sub
 
