@@ -110,9 +110,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 
 		End If
 
-		Dim request_path As String = Passwordstate.Common.GetEncodedBaseURL()
-
-		ParameterDetails = "psrsl://" & Passwordstate.Crypto.XOREncryption(RemoteSessionAPIKey.Text, CommandLineArgs) & ":" & Passwordstate.Crypto.XOREncryption("9119", HttpContext.Current.Session("UserID")) & ":" & request_path
+		ParameterDetails = "psrsl://" & Passwordstate.Crypto.XOREncryption(RemoteSessionAPIKey.Text, CommandLineArgs) & ":" & Passwordstate.Crypto.XOREncryption("9119", HttpContext.Current.Session("UserID")) & ":" & Passwordstate.Common.GetEncodedBaseURL()
 
 		Script = "openConnection('" & HttpUtility.JavaScriptStringEncode(ParameterDetails) & "','" & HttpUtility.JavaScriptStringEncode(Width) & "','" & HttpUtility.JavaScriptStringEncode(Height) & "','" & HttpUtility.JavaScriptStringEncode(Top) & "','" & HttpUtility.JavaScriptStringEncode(Left) & "');"
 		AuditDescription = ""
