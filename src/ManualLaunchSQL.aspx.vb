@@ -51,12 +51,11 @@ Partial Class remotesessionlauncher_manuallaunchsql
 
 		Dim PasswordID As String = Me.PasswordID.Text
 		Dim Top As String
-		Dim DomainName As String
 		Dim ParameterDetails As String = ""
 		Dim CommandLineArgs As String = ""
 		Dim PasswordPlainText As String = ""
 		Dim HostID As String, HostName As String, Title As String, UserName As String, ConnectionType As String, PortNumber As String, ConnectionParameters As String
-		Dim Width As String, Height As String, Favourite As String, Left As String, Script As String
+		Dim Width As String, Height As String, Left As String, Script As String
 		Dim AuditDescription As String
 		Dim Password As String
 		Dim DomainNetBIOSName As String, ADDomainNetBiosName As String
