@@ -58,7 +58,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 		Dim Width As String, Height As String, Left As String, Script As String
 		Dim AuditDescription As String
 		Dim Password As String
-		Dim DomainNetBIOSName As String, ADDomainNetBiosName As String
+		Dim AuthenticationType As String, ADDomainNetBiosName As String
 		Dim PasswordListID As String
 
 		HostID = Request.QueryString("HostID")
@@ -79,9 +79,9 @@ Partial Class remotesessionlauncher_manuallaunchsql
 		ElseIf PasswordID = "0" Or PasswordID = "" Then
 
 			' if we are using a Manual password, check if were using AD credentials, or SQL credentials
-			DomainNetBIOSName = "SQL Server"
-			If UserName.Contains("\") Or UserName.Contains("@") Then DomainNetBIOSName = "Active Directory"
-			CommandLineArgs = "SQL~" & HostName & "~" & PortNumber & "~" & ConnectionParameters & "~" & DomainNetBIOSName & "~~" & UserName & "~" & Me.Password.Text
+			AuthenticationType = "SQL Server"
+			If UserName.Contains("\") Or UserName.Contains("@") Then AuthenticationType = "Active Directory"
+			CommandLineArgs = "SQL~" & HostName & "~" & PortNumber & "~" & ConnectionParameters & "~" & AuthenticationType & "~~" & UserName & "~" & Me.Password.Text
 
 		Else
 
@@ -103,9 +103,9 @@ Partial Class remotesessionlauncher_manuallaunchsql
 			Sql.Dispose()
 
 			' if we are using a password from the DB, check if were using AD credentials, or SQL credentials
-			DomainNetBIOSName = "SQL Server"
-			If ADDomainNetBiosName <> "" Then DomainNetBIOSName = "Active Directory"
-			CommandLineArgs = "SQL~" & HostName & "~" & PortNumber & "~" & ConnectionParameters & "~" & DomainNetBIOSName & "~~" & UserName & "~" & Password
+			AuthenticationType = "SQL Server"
+			If ADDomainNetBiosName <> "" Then AuthenticationType = "Active Directory"
+			CommandLineArgs = "SQL~" & HostName & "~" & PortNumber & "~" & ConnectionParameters & "~" & AuthenticationType & "~~" & UserName & "~" & Password
 
 		End If
 
