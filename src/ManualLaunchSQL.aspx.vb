@@ -53,7 +53,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 		Dim Top As String
 		Dim ParameterDetails As String = ""
 		Dim CommandLineArgs As String = ""
-		Dim PasswordPlainText As String = ""
+		Dim CredentialsDescription As String = ""
 		Dim HostID As String, HostName As String, Title As String, UserName As String, ConnectionType As String, PortNumber As String, ConnectionParameters As String
 		Dim Width As String, Height As String, Left As String, Script As String
 		Dim AuditDescription As String
@@ -113,7 +113,7 @@ Partial Class remotesessionlauncher_manuallaunchsql
 
 		Script = "openConnection('" & HttpUtility.JavaScriptStringEncode(ParameterDetails) & "','" & HttpUtility.JavaScriptStringEncode(Width) & "','" & HttpUtility.JavaScriptStringEncode(Height) & "','" & HttpUtility.JavaScriptStringEncode(Top) & "','" & HttpUtility.JavaScriptStringEncode(Left) & "');"
 		AuditDescription = ""
-		PasswordPlainText = ""
+		CredentialsDescription = ""
 
 		If Title <> "" Then
 			AuditDescription = HttpContext.Current.Session("FirstName") & " " & HttpContext.Current.Session("Surname") & " (" & HttpContext.Current.Session("UserID") & ") initiated a Remote Session connection to Host '" & HostName & "' (" & Title & ") "
@@ -122,12 +122,12 @@ Partial Class remotesessionlauncher_manuallaunchsql
 		End If
 
 		If (PasswordID = "0" Or PasswordID = "") And (Me.UserName.Text = "" Or Me.Password.Text = "") Then
-			PasswordPlainText = "using currently logged in Active Directory account credentials."
+			CredentialsDescription = "using currently logged in Active Directory account credentials."
 		Else
-			PasswordPlainText = "using the manual credentials of '" & UserName & "'."
+			CredentialsDescription = "using the manual credentials of '" & UserName & "'."
 		End If
 
-		AuditDescription = AuditDescription & PasswordPlainText
+		AuditDescription = AuditDescription & CredentialsDescription
 		Passwordstate.Audit.AddHostAuditing("Remote Session Connection", AuditDescription, 0, 0, HostID)
 
 		ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", Script, True)
