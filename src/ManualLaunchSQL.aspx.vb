@@ -89,18 +89,18 @@ Partial Class remotesessionlauncher_manuallaunchsql
 			Password = ""
 			ADDomainNetBiosName = ""
 			PasswordListID = Me.PasswordListID.Text
-			Dim Sql As New DataTable
+			Dim PasswordTable As DataTable
 			Dim arrParams(1) As String
 			arrParams(0) = PasswordListID
 			arrParams(1) = PasswordID
-			Sql = Passwordstate.Password.QueryPassword(arrParams)
-			For Each dr As DataRow In Sql.Rows
+			PasswordTable = Passwordstate.Password.QueryPassword(arrParams)
+			For Each dr As DataRow In PasswordTable.Rows
 				Password = dr.Item("Password").ToString
 				UserName = dr.Item("UserName").ToString
 				ADDomainNetBiosName = dr.Item("ADDomainNetBIOS").ToString
 				If ADDomainNetBiosName <> "" Then UserName = ADDomainNetBiosName & "\" & dr.Item("UserName").ToString
 			Next
-			Sql.Dispose()
+			PasswordTable.Dispose()
 
 			' if we are using a password from the DB, check if were using AD credentials, or SQL credentials
 			AuthenticationType = "SQL Server"
